@@ -1,5 +1,11 @@
 Public Class VerticalProgressBar
     Inherits ProgressBar
+
+    Public Sub New()
+        ' A ProgressBar calls OnPaint only when it paints itself.
+        SetStyle(ControlStyles.UserPaint, True)
+    End Sub
+
     Protected Overrides Sub OnPaint(e As System.Windows.Forms.PaintEventArgs)
         Dim fRect As Rectangle
         Dim g As Graphics = e.Graphics
