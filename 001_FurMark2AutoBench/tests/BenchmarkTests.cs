@@ -108,7 +108,6 @@ namespace FurMark2AutoBench.Tests
         [InlineData("4294967296:0;12884901888:0", "3840", "2160")]    // the largest adapter wins, not the first
         public void Resolution_FollowsVramThresholds(string adapters, string width, string height)
         {
-            UseFurmark("echo \"Score = 1, FPS = 1\"");
             Assert.Contains($"--width {width} --height {height}", Run(adapters).Output);
         }
 
