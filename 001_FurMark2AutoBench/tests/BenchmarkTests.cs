@@ -80,8 +80,9 @@ namespace FurMark2AutoBench.Tests
             var (exitCode, _) = Run("");
 
             Assert.Equal(0, exitCode);
-            Assert.Equal("200", Result().GetProperty("score").GetString());
-            Assert.Equal("60.25", Result().GetProperty("fps").GetString());
+            JsonElement json = Result();
+            Assert.Equal("200", json.GetProperty("score").GetString());
+            Assert.Equal("60.25", json.GetProperty("fps").GetString());
             Assert.True(File.Exists(Path.Combine(dir, "run.csv")));
         }
 
@@ -91,8 +92,9 @@ namespace FurMark2AutoBench.Tests
             UseFurmark("echo crashed");
             var (exitCode, _) = Run("");
             Assert.Equal(2, exitCode);
-            Assert.Equal("N/A", Result().GetProperty("score").GetString());
-            Assert.Equal("N/A", Result().GetProperty("fps").GetString());
+            JsonElement json = Result();
+            Assert.Equal("N/A", json.GetProperty("score").GetString());
+            Assert.Equal("N/A", json.GetProperty("fps").GetString());
 
             File.Delete(FurmarkPath);
             Assert.Equal(1, Run("").ExitCode);
