@@ -76,8 +76,8 @@ namespace FurMark2AutoBench
             using (var proc = new Process())
             {
                 proc.StartInfo = psi;
-                proc.OutputDataReceived += (_, e) => { if (e.Data != null) logBuilder.AppendLine(e.Data); };
-                proc.ErrorDataReceived += (_, e) => { if (e.Data != null) logBuilder.AppendLine(e.Data); };
+                proc.OutputDataReceived += (_, e) => { if (e.Data != null) lock (logBuilder) logBuilder.AppendLine(e.Data); };
+                proc.ErrorDataReceived += (_, e) => { if (e.Data != null) lock (logBuilder) logBuilder.AppendLine(e.Data); };
 
                 proc.Start();
                 proc.BeginOutputReadLine();
@@ -411,15 +411,15 @@ namespace FurMark2AutoBench
         }
 
         /// <summary>
-        /// JSON 문자열 안에서 이스케이프해야 할 특수문자(“ 와 \)를 처리
+        /// JSON 문자열 안에서 이스케이프해야 할 특수문자(“ 와 \, 제어 문자)를 처리
         /// </summary>
         private static string JsonEscape(string s)
         {
             // Backslashes must be doubled first. Otherwise the backslash added in front of each
-            // quote would itself be doubled.
-            return s
+            // quote would itself be doubled. Control characters become \uXXXX escapes.
+            return Regex.Replace(s
                 .Replace("\\", "\\\\")
-                .Replace("\"", "\\\"");
+                .Replace("\"", "\\\""), @"[\u0000-\u001f]", m => $"\\u{(int)m.Value[0]:x4}");
         }
 
 

@@ -120,6 +120,7 @@ namespace FurMark2AutoBench.Tests
                 echo '- renderer: first'
                 echo '- renderer: second'
                 printf '%s\n' '- path: C:\bench\"x"'
+                printf '%s\t%s\n' '- columns: a' 'b'
                 echo '- GPU 0: Test GPU'
                 echo '  . temperature: 60'
                 echo '  . temperature: 75'
@@ -131,6 +132,7 @@ namespace FurMark2AutoBench.Tests
             JsonElement json = Result();
             Assert.Equal("first", json.GetProperty("renderer").GetString());
             Assert.Equal("C:\\bench\\\"x\"", json.GetProperty("path").GetString());
+            Assert.Equal("a\tb", json.GetProperty("columns").GetString());
             Assert.Equal("75", json.GetProperty("GPU_0").GetProperty("temperature").GetString());
             Assert.Equal("Test GPU", json.GetProperty("GPU_0").GetProperty("name").GetString());
         }

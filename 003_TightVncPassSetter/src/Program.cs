@@ -19,8 +19,8 @@ namespace TightVncPassSetter
 
         public static void Main(string[] args)
         {
-            // The mutex is global, so a second copy in any session exits; the elevated copy
-            // started below can own it only after this one returns and releases it.
+            // The mutex is global, so a second copy in any session exits; it is closed before
+            // the elevated copy below starts, so that copy can own it.
             using var mtx = new Mutex(initiallyOwned: true, name: MutexName, out bool first);
             if (!first)
             {
@@ -32,6 +32,8 @@ namespace TightVncPassSetter
             // through UAC and leave the actual work to that copy.
             if (!IsAdministrator())
             {
+                mtx.ReleaseMutex();
+                mtx.Dispose();
                 ElevateSelf(args);
                 return;
             }
