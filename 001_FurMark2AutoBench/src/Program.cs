@@ -50,8 +50,8 @@ namespace FurMark2AutoBench
             "--no-score-box",
             "--print-render-speed"
         };
-            string opts1 = string.Join(" ", opts);
-            Console.WriteLine($"[INFO] 실행 인자: {opts1}");
+            string optionLine = string.Join(" ", opts);
+            Console.WriteLine($"[INFO] 실행 인자: {optionLine}");
 
             // ──────────────────────────────────────
             // 2) 실행
@@ -59,7 +59,7 @@ namespace FurMark2AutoBench
             var psi = new ProcessStartInfo
             {
                 FileName = furmarkPath,
-                Arguments = opts1,
+                Arguments = optionLine,
                 WorkingDirectory = furmarkSubDir,
                 UseShellExecute = false,
                 RedirectStandardOutput = true,
@@ -197,11 +197,11 @@ namespace FurMark2AutoBench
         static bool TryParseScoreStdout(string txt, out string score, out string fps)
         {
             // 예: "Score = 12345, FPS = 69.42— completed successfully."
-            var m = System.Text.RegularExpressions.Regex.Match(
+            var m = Regex.Match(
                 txt,
                 @"Score\s*[:=]\s*(\d+).*?FPS\s*[:=]\s*([0-9.]+)",
-                System.Text.RegularExpressions.RegexOptions.IgnoreCase |
-                System.Text.RegularExpressions.RegexOptions.Singleline);
+                RegexOptions.IgnoreCase |
+                RegexOptions.Singleline);
 
             if (m.Success)
             {
@@ -261,11 +261,11 @@ namespace FurMark2AutoBench
 
             /* 1) FurMark meta 섹션: "- key: value"
              *----------------------------------------*/
-            var metaRegex = new System.Text.RegularExpressions.Regex(
+            var metaRegex = new Regex(
                 "^\\s*-\\s*(?<key>\\S[^\\:]+)\\:\\s*(?<val>.+)$",
-                System.Text.RegularExpressions.RegexOptions.Multiline);
+                RegexOptions.Multiline);
 
-            foreach (System.Text.RegularExpressions.Match m in metaRegex.Matches(content))
+            foreach (Match m in metaRegex.Matches(content))
             {
                 string key = m.Groups["key"].Value.Trim();
                 string val = m.Groups["val"].Value.Trim();
@@ -295,9 +295,9 @@ namespace FurMark2AutoBench
 
             /* 2) GPU 블록: "- GPU 0: Microsoft Basic Render …" + ". key: value" 들
              *----------------------------------------*/
-            var gpuHdr = new System.Text.RegularExpressions.Regex(
+            var gpuHdr = new Regex(
                 "^- GPU\\s+(?<index>\\d+):\\s*(?<desc>.+)$",
-                System.Text.RegularExpressions.RegexOptions.Multiline);
+                RegexOptions.Multiline);
 
             // Only the first GPU header is used. Its bullet lines are collected from there to the
             // end of the text, so bullets of any later GPU land in the same block.
@@ -310,14 +310,14 @@ namespace FurMark2AutoBench
                 var sub = new Dictionary<string, string>();
                 sub["name"] = gpuName;
 
-                var bulletRegex = new System.Text.RegularExpressions.Regex(
+                var bulletRegex = new Regex(
                     "^\\s*\\.\\s*(?<key>[^:]+)\\:\\s*(?<val>.*)$",
-                    System.Text.RegularExpressions.RegexOptions.Multiline);
+                    RegexOptions.Multiline);
 
                 // GPU 블록은 gpuMatch.Index 이후부터 파일 끝까지
                 string afterGpu = content.Substring(gpuMatch.Index + gpuMatch.Length);
 
-                foreach (System.Text.RegularExpressions.Match m in bulletRegex.Matches(afterGpu))
+                foreach (Match m in bulletRegex.Matches(afterGpu))
                 {
                     string k = m.Groups["key"].Value.Trim();
                     string v = m.Groups["val"].Value.Trim();
@@ -346,10 +346,10 @@ namespace FurMark2AutoBench
             var sb = new StringBuilder();
             sb.Append("{\r\n");
 
-            var items = data.Keys.ToArray();
-            for (int i = 0; i < items.Length; i++)
+            var keys = data.Keys.ToArray();
+            for (int i = 0; i < keys.Length; i++)
             {
-                var key = items[i];
+                var key = keys[i];
                 var value = data[key];
 
                 sb.Append(new string(' ', (indentLevel + 1) * 2));
@@ -377,7 +377,7 @@ namespace FurMark2AutoBench
                     sb.AppendFormat("\"{0}\"", JsonEscape(value?.ToString() ?? ""));
                 }
 
-                if (i < items.Length - 1) sb.Append(",");
+                if (i < keys.Length - 1) sb.Append(",");
                 sb.Append("\r\n");
             }
 
