@@ -6,7 +6,7 @@ Public Class VerticalProgressBar
         SetStyle(ControlStyles.UserPaint, True)
     End Sub
 
-    Protected Overrides Sub OnPaint(e As System.Windows.Forms.PaintEventArgs)
+    Protected Overrides Sub OnPaint(e As PaintEventArgs)
         Dim fRect As Rectangle
         Dim g As Graphics = e.Graphics
         Dim rec As Rectangle = Me.ClientRectangle
